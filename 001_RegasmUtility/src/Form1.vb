@@ -1,0 +1,64 @@
+Option Explicit On 
+Option Strict On
+
+Imports System.ComponentModel
+Imports System.Runtime.InteropServices
+Imports Microsoft.Win32
+Imports System.IO
+Imports System.Reflection
+
+
+Public Class Form1
+    Inherits System.Windows.Forms.Form
+
+    Public Sub New()
+        MyBase.New()
+
+        'This call is required by the Windows Form Designer.
+        InitializeComponent()
+
+        'Add any initialization after the InitializeComponent() call
+
+    End Sub
+
+End Class
+
+Module RegNetAssembly
+
+    ' The main entry point for the application.
+    ' Registers an assembly for use from COM
+    ' usage: RegNet /file=SomeDotNetLibrary.dll
+    <STAThread()>
+    Public Sub Main()
+
+        Dim RegSvcs As New System.Runtime.InteropServices.RegistrationServices()
+        Dim assemblyFileName As String
+        Dim comCmds() As String
+        comCmds = System.Environment.GetCommandLineArgs()
+
+        ' Any load or registration exception is discarded, so failure gives no output.
+        Try
+            ' Element 0 is the program path, and only the first real argument is read.
+            If comCmds.Length > 1 Then
+                If comCmds(1).StartsWith("/file=") Then
+                    ' Six characters is the length of "/file=", so "/file=Lib.dll" yields
+                    ' "Lib.dll".
+                    assemblyFileName = comCmds(1).Substring(6)
+                    If File.Exists(assemblyFileName) Then
+                        ' SetCodeBase records the file's location, so COM can load the
+                        ' assembly from where it lies.
+                        RegSvcs.RegisterAssembly(Assembly.LoadFile(assemblyFileName), AssemblyRegistrationFlags.SetCodeBase)
+                    End If
+                Else
+                    assemblyFileName = comCmds(1)
+                    If File.Exists(assemblyFileName) Then
+                        RegSvcs.RegisterAssembly(Assembly.LoadFile(assemblyFileName), AssemblyRegistrationFlags.SetCodeBase)
+                    End If
+                End If
+            End If
+        Catch
+        End Try
+
+    End Sub
+
+End Module
