@@ -47,12 +47,12 @@ Module RegNetAssembly
                     If File.Exists(assemblyFileName) Then
                         ' SetCodeBase records the file's location, so COM can load the
                         ' assembly from where it lies.
-                        RegSvcs.RegisterAssembly(Assembly.LoadFile(assemblyFileName), AssemblyRegistrationFlags.SetCodeBase)
+                        RegSvcs.RegisterAssembly(Assembly.LoadFile(Path.GetFullPath(assemblyFileName)), AssemblyRegistrationFlags.SetCodeBase)
                     End If
                 Else
                     assemblyFileName = comCmds(1)
                     If File.Exists(assemblyFileName) Then
-                        RegSvcs.RegisterAssembly(Assembly.LoadFile(assemblyFileName), AssemblyRegistrationFlags.SetCodeBase)
+                        RegSvcs.RegisterAssembly(Assembly.LoadFile(Path.GetFullPath(assemblyFileName)), AssemblyRegistrationFlags.SetCodeBase)
                     End If
                 End If
             End If
