@@ -36,7 +36,7 @@ Module RegNetAssembly
         Dim comCmds() As String
         comCmds = System.Environment.GetCommandLineArgs()
 
-        ' Any load or registration exception is discarded, so failure gives no output.
+        ' A load or registration failure is written to standard error and ends with exit code 1.
         Try
             ' Element 0 is the program path, and only the first real argument is read.
             If comCmds.Length > 1 Then
@@ -56,7 +56,9 @@ Module RegNetAssembly
                     End If
                 End If
             End If
-        Catch
+        Catch ex As Exception
+            Console.Error.WriteLine(ex.Message)
+            Environment.ExitCode = 1
         End Try
 
     End Sub

@@ -1,6 +1,6 @@
 Public Class RegNetAssemblyTests
 
-    ' Runs RegasmUtility.exe under Mono's trace in the test folder and returns what the trace printed.
+    ' Runs RegasmUtility.exe under Mono's trace in the test folder and returns the trace and exit code.
     Private Function Run(ByVal argument As String) As String
         Dim folder As String = AppDomain.CurrentDomain.BaseDirectory
         Dim info As New ProcessStartInfo("mono", "-O=-aot --trace=M:System.Reflection.Assembly:LoadFile,M:System.Runtime.InteropServices.RegistrationServices:RegisterAssembly RegasmUtility.exe " & argument)
@@ -10,7 +10,7 @@ Public Class RegNetAssemblyTests
         Using program As Process = Process.Start(info)
             Dim output As String = program.StandardOutput.ReadToEnd()
             program.WaitForExit()
-            Return output
+            Return output & "exit code " & program.ExitCode
         End Using
     End Function
 
@@ -26,6 +26,11 @@ Public Class RegNetAssemblyTests
     <Fact>
     Public Sub SkipsAMissingFile()
         Assert.DoesNotContain("RegisterAssembly", Run("/file=Missing.dll"))
+    End Sub
+
+    <Fact>
+    Public Sub ReportsAFileThatIsNotAnAssembly()
+        Assert.EndsWith("exit code 1", Run("/file=RegasmUtility.pdb"))
     End Sub
 
 End Class
