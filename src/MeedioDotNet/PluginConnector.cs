@@ -74,11 +74,9 @@ namespace MeedioDotNet
 			ErrorText = "";
 
 			Type[] Types;
-			Assembly ass;
 			try
 			{
-				ass = Assembly.LoadFrom(FileName);
-				Types = ass.GetTypes();
+				Types = Assembly.LoadFrom(FileName).GetTypes();
 			}
 			catch(Exception e)
 			{
