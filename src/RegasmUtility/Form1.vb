@@ -33,24 +33,24 @@ Module RegNetAssembly
 
         Dim RegSvcs As New System.Runtime.InteropServices.RegistrationServices()
         Dim assemblyFileName As String
-        Dim comCmds() As String
-        comCmds = System.Environment.GetCommandLineArgs()
+        Dim commandLineArgs() As String
+        commandLineArgs = System.Environment.GetCommandLineArgs()
 
         ' A load or registration failure is written to standard error and ends with exit code 1.
         Try
             ' Element 0 is the program path, and only the first real argument is read.
-            If comCmds.Length > 1 Then
-                If comCmds(1).StartsWith("/file=") Then
+            If commandLineArgs.Length > 1 Then
+                If commandLineArgs(1).StartsWith("/file=") Then
                     ' Six characters is the length of "/file=", so "/file=Lib.dll" yields
                     ' "Lib.dll".
-                    assemblyFileName = comCmds(1).Substring(6)
+                    assemblyFileName = commandLineArgs(1).Substring(6)
                     If File.Exists(assemblyFileName) Then
                         ' SetCodeBase records the file's location, so COM can load the
                         ' assembly from where it lies.
                         RegSvcs.RegisterAssembly(Assembly.LoadFile(Path.GetFullPath(assemblyFileName)), AssemblyRegistrationFlags.SetCodeBase)
                     End If
                 Else
-                    assemblyFileName = comCmds(1)
+                    assemblyFileName = commandLineArgs(1)
                     If File.Exists(assemblyFileName) Then
                         RegSvcs.RegisterAssembly(Assembly.LoadFile(Path.GetFullPath(assemblyFileName)), AssemblyRegistrationFlags.SetCodeBase)
                     End If
